@@ -1,0 +1,9 @@
+Option Explicit On
+
+
+Module [global]
+    Public Event Status(ByVal message As String)
+    Sub statusMessage(ByVal message As String)
+        RaiseEvent Status(message)
+    End Sub
+End Module
