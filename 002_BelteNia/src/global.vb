@@ -1,7 +1,7 @@
 Option Explicit On
 
 
-Module [global]
+Public Module [global]
     Public Event Status(ByVal message As String)
     Sub statusMessage(ByVal message As String)
         RaiseEvent Status(message)
