@@ -79,7 +79,7 @@ Public Class MiffFile
                 If (mr.Page(i).EndPointer = 0) Then Exit For
             Next
 
-            If (mr.Page(i).EndPointer = 0) Then
+            If (i = mr.Page.Length) OrElse (mr.Page(i).EndPointer = 0) Then
                 mr.PageCount = 0
                 If (i = 0) Then
                     mr.Page = Nothing
@@ -96,7 +96,8 @@ Public Class MiffFile
             statusMessage("Miff file pages prepared = " & Str(mr.PageCount))
 
         Catch e As Exception
-            ' Let the user know what went wrong.
+            ' Close the file and let the user know what went wrong.
+            If mr.fs IsNot Nothing Then mr.fs.Close()
             Throw New Exception("Preparing Miff for read error - " & mr.FileName & " Error: " & e.Message)
         Finally
             PrepareMiffFile4Read = mr

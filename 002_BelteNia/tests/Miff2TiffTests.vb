@@ -80,6 +80,20 @@ Public Class Miff2TiffTests
         Finally
             MiffFile.ClosefMiffFile(mr)
         End Try
+
+        ' A page index with no zero entry holds all 999 pages
+        Dim full = IO.Path.GetTempFileName()
+        File.WriteAllBytes(full, Enumerable.Repeat(CByte(1), 260 + 999 * 4).ToArray())
+        Dim fullRecord = MiffFile.PrepareMiffFile4Read(full)
+        MiffFile.ClosefMiffFile(fullRecord)
+        Assert.Equal(999S, fullRecord.PageCount)
+
+        ' A file too short for its header throws and leaves the file closed
+        Dim short_ = IO.Path.GetTempFileName()
+        File.WriteAllBytes(short_, New Byte(99) {})
+        Assert.ThrowsAny(Of Exception)(Function() MiffFile.PrepareMiffFile4Read(short_))
+        Using New FileStream(short_, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+        End Using
     End Sub
 
     <Fact>
