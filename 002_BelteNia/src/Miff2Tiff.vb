@@ -124,7 +124,6 @@ Public Class Miff2Tiff
     End Sub
 
     Public Shared Function GetNextPage(ByVal Pagecount As Integer, ByVal CurrentPage As Short, ByVal PageBlock As String) As Short
-        Dim result As Short
         Dim topage As Short = 0
         Dim frompage As Short = 0
         Dim a() As String

@@ -151,7 +151,7 @@ Public Class MiffFile
             End If
 
             mr.Page(pageindex).RecordMarker = RecordMarker
-            Dim result As Integer = GetMiffPageData(mr, page)
+            GetMiffPageData(mr, page)
             Return page
 
         Catch e As Exception
