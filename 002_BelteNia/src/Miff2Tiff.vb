@@ -134,10 +134,10 @@ Public Class Miff2Tiff
             GoTo oops
         End If
 
-        a = PageBlock.Split(CType(",", Char))
+        a = PageBlock.Split(","c)
         If (a.Length > 0) Then
             For Each ar In a
-                aar = ar.Split(CType("-", Char))
+                aar = ar.Split("-"c)
                 frompage = 0
                 topage = 0
                 Select Case aar.Length
@@ -181,14 +181,14 @@ oops:
 
             If Not Regex.IsMatch(PageBlock, patern) Then Throw New ApplicationException
 
-            a = PageBlock.Split(CType(",", Char))
+            a = PageBlock.Split(","c)
             If (a.Length > 0) Then
                 For Each ar In a
                     ar = Trim(ar)
 
                     If ((ar = "") Or (ar = "-")) Then GoTo oops
 
-                    aar = ar.Split(CType("-", Char))
+                    aar = ar.Split("-"c)
                     from = 0
                     to_ = 0
                     Select Case aar.Length
